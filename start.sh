@@ -7,7 +7,7 @@ cd "$(dirname "$0")"
 dotnet build -v q -nologo src >/dev/null
 dotnet build -v q -nologo stubs/controller >/dev/null
 pids=()
-trap 'kill "${pids[@]}" 2>/dev/null' EXIT
+trap 'kill "${pids[@]}" 2>/dev/null || true' EXIT
 socat pty,raw,echo=0,link=/dev/ttyUSB0 pty,raw,echo=0,link=/tmp/hotwire-controller & pids+=($!)
 sleep 1
 mono stubs/controller/bin/Debug/net48/StandInController.exe /tmp/hotwire-controller & pids+=($!)

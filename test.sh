@@ -5,7 +5,8 @@ set -eo pipefail
 cd "$(dirname "$0")"
 dotnet build -v q -nologo tests
 if [ -z "$DISPLAY" ]; then
-  Xvfb :98 -screen 0 1280x800x24 & trap 'kill $!' EXIT
+  Xvfb :98 -screen 0 1280x800x24 & xvfb=$!
+  trap 'kill $xvfb 2>/dev/null || true' EXIT
   export DISPLAY=:98
   sleep 1
 fi
