@@ -67,10 +67,11 @@ Module Ui
         File.WriteAllText(path, text)
         Dim item = If(swap, form.menuOpenSwap, form.menuOpen)
         host.BeginInvoke(New Action(AddressOf item.PerformClick))
-        Thread.Sleep(1000)
+        Dim fileName = Function() Application.OpenForms.Cast(Of Form)().Last().Controls.OfType(Of ComboBox)().FirstOrDefault(Function(box) box.Focused)
+        WaitFor(Function() fileName() IsNot Nothing)
         OnUi(Sub()
+                 fileName().Text = path
                  Dim dialog = Application.OpenForms.Cast(Of Form)().Last()
-                 dialog.Controls.OfType(Of ComboBox)().First(Function(box) box.Focused).Text = path
                  dialog.Controls.OfType(Of Button)().First(Function(button) button.Text = "Open").PerformClick()
              End Sub)
         WaitFor(Function() form.lbxGcode.Items.Count > 0)
