@@ -60,7 +60,7 @@ Module Ui
     End Function
 
     ''' <summary>
-    ''' Opens G-code text through the File menu and its dialog, typing the file's path there.
+    ''' Opens G-code text through the File menu and its dialog, filling in the file's path there.
     ''' </summary>
     Sub OpenFile(form As GcodeStreamer, text As String, Optional swap As Boolean = False)
         Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".nc")
@@ -70,9 +70,9 @@ Module Ui
         Dim fileName = Function() Application.OpenForms.Cast(Of Form)().Last().Controls.OfType(Of ComboBox)().FirstOrDefault(Function(box) box.Focused)
         WaitFor(Function() fileName() IsNot Nothing)
         OnUi(Sub()
-                 fileName().Text = path
-                 Dim dialog = Application.OpenForms.Cast(Of Form)().Last()
-                 dialog.Controls.OfType(Of Button)().First(Function(button) button.Text = "Open").PerformClick()
+                 Dim box = fileName()
+                 box.Text = path
+                 box.FindForm().Controls.OfType(Of Button)().First(Function(button) button.Text = "Open").PerformClick()
              End Sub)
         WaitFor(Function() form.lbxGcode.Items.Count > 0)
     End Sub
