@@ -1259,6 +1259,8 @@ Public Class GcodeStreamer
     Private Function SwapGCodeAxes(lines As List(Of String)) As List(Of String)
         Dim linesSwapped As New List(Of String)
         For Each line As String In lines
+            ' Comment lines pass through as read, so the header keys are read as in a plain open.
+            If line.Trim().StartsWith("(") Then linesSwapped.Add(line) : Continue For
             Dim l = line.ToUpper()
             ' Apply real swap A-X, and Y-Z
             l = l.Replace("X", "T_X").Replace("A", "X").Replace("T_X", "A")

@@ -30,11 +30,12 @@ Public Class PreviewTests
     End Sub
 
     <Fact>
-    Public Sub OpeningWithSwapExchangesXWithAAndYWithZ()
+    Public Sub OpeningWithSwapExchangesXWithAAndYWithZAndStillReadsTheHeader()
         Dim form = NewForm()
-        OpenFile(form, "G1 X10 Y20 A30 Z40", swap:=True)
+        OpenFile(form, "(STOCK SIZE: 60 X 20)" & vbLf & "G1 X10 Y20 A30 Z40", swap:=True)
 
-        Assert.Equal("G1 A10 Z20 X30 Y40", OnUi(Function() form.lbxGcode.Items(0)))
+        Assert.Equal({"(STOCK SIZE: 60 X 20)", "G1 A10 Z20 X30 Y40"}, OnUi(Function() form.lbxGcode.Items.Cast(Of String)().ToArray()))
+        Assert.Equal({60.0, 20.0}, {"stockW", "stockH"}.Select(Function(n) CDbl(Member(form, n))))
         Dim last = Path(form).Last()
         Assert.Equal({30.0, 40.0, 10.0, 20.0}, {last.RealX, last.RealY, last.RealA, last.RealZ})
     End Sub
