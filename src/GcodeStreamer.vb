@@ -897,8 +897,7 @@ Public Class GcodeStreamer
 
     Private Sub btHotWire_Click(sender As Object, e As EventArgs) Handles btHotWire.Click
         If serialCard.IsOpen Then
-            Dim val As Integer = 0
-            Int32.TryParse(txtHotWire.Text, val)
+            Dim val As Integer = currentSValue
 
             If Not isHeaterOn Then
                 serialCard.Write("M3 S" & val & vbLf)

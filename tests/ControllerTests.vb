@@ -184,7 +184,7 @@ Public Class ControllerTests
     End Sub
 
     <Fact>
-    Public Sub TheHeaterButtonSwitchesAndANewPowerIsClampedWhileOn()
+    Public Sub TheHeaterButtonSwitchesAtTheClampedPower()
         Connect()
         OnUi(AddressOf form.btHotWire.PerformClick)
         link.Expect("M3 S140" & vbLf)
@@ -193,7 +193,9 @@ Public Class ControllerTests
 
         OnUi(AddressOf form.btHotWire.PerformClick)
         link.Expect("M5" & vbLf)
-        OnUi(Sub() form.txtHotWire.Text = "-5")
+        OnUi(Sub() form.txtHotWire.Text = "1500")
         Assert.Equal("", link.Rest())
+        OnUi(AddressOf form.btHotWire.PerformClick)
+        link.Expect("M3 S1000" & vbLf)
     End Sub
 End Class
