@@ -81,7 +81,9 @@ Public Class Link
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        socat.Kill()
+        ' SIGTERM, not Kill: socat removes its links only when it exits on its own.
+        Process.Start("kill", socat.Id.ToString()).WaitForExit()
+        socat.WaitForExit()
         peer.Dispose()
     End Sub
 End Class
