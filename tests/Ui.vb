@@ -19,6 +19,11 @@ Module Ui
         loopThread.SetApartmentState(ApartmentState.STA)
         loopThread.Start()
         ready.Wait()
+        ' Closes the forms and ends the loop before the test domain unloads, so that no paint is cut off.
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub()
+                                                             loopForm.Invoke(New Action(AddressOf Application.ExitThread))
+                                                             loopThread.Join()
+                                                         End Sub
         Return loopForm
     End Function
 
