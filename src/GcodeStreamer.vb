@@ -372,6 +372,8 @@ Public Class GcodeStreamer
 
         For i As Integer = 1 To initialBatchSize
             If isStreaming Then
+                ' Each line of the batch after the first moves on from the line sent before it.
+                If i > 1 Then currentLineIndex += 1
                 SendNextLine()
             End If
         Next
@@ -969,7 +971,7 @@ Public Class GcodeStreamer
         Dim fMatch As Match = Regex.Match(line, "F([0-9.]+)")
         If fMatch.Success Then
             Dim gcodeFeed As String = fMatch.Groups(1).Value
-            ' Utilisation de la virgule car GetSafeDouble (textbox txtFeed) fonctionne avec des virgules
+            ' Shown with a decimal comma; GetSafeDouble (textbox txtFeed) reads "," or ".".
             txtFeed.Text = gcodeFeed.Replace(".", ",")
         End If
 
@@ -978,7 +980,7 @@ Public Class GcodeStreamer
 
         ' --- Injection de la Feedrate dans les mouvements de découpe ---
         ' On sécurise : on n'injecte que pour les vrais mouvements linéaires (G1) ou d'axes (sans modale G0)
-        If line.Contains("G1") OrElse (line.IndexOfAny(New Char() {"X"c, "Y"c, "A"c, "Z"c}) >= 0 AndAlso Not line.Contains("G0")) Then
+        If line.Contains("G1") OrElse (line.IndexOfAny(New Char() {"X"c, "Y"c, "A"c, "Z"c}) >= 0 AndAlso Not Regex.IsMatch(line, "G0+(?!\d)")) Then
             If currentFeed > 0 Then
                 ' On retire l'ancienne vitesse GCode (si présente) et on injecte la nouvelle
                 rawLine = Regex.Replace(rawLine, "F[0-9.]+", "").Trim()
@@ -989,7 +991,7 @@ Public Class GcodeStreamer
 
         ' 2. SÉCURITÉ MATÉRIELLE : Détection de l'activation du Fil Chaud
         ' Intercepte M3, M4 ou les commandes S isolées pour sync l'UI
-        If line.Contains("M3") OrElse line.Contains("M4") Then
+        If Regex.IsMatch(line, "M[34](?!\d)") Then
             ' M3 or M4 marks the heater on, and an S word on that line is copied into txtHotWire.
             Dim sMatch As Match = Regex.Match(line, "S(\d+)")
             UpdateHeaterUI(True, If(sMatch.Success, sMatch.Groups(1).Value, ""))
@@ -1024,7 +1026,9 @@ Public Class GcodeStreamer
     Private Sub serialCard_DataReceived(sender As Object, e As System.IO.Ports.SerialDataReceivedEventArgs) Handles serialCard.DataReceived
         Try
             Dim incomingData As String = serialCard.ReadExisting()
-            Me.Invoke(
+            ' BeginInvoke, not Invoke: Close on the UI thread must not wait on a receive thread
+            ' that waits on the UI thread.
+            Me.BeginInvoke(
                 Sub()
                     serialBuffer &= incomingData
 
@@ -1061,8 +1065,8 @@ Public Class GcodeStreamer
                         Dim reponse As String = serialBuffer.Trim()
 
                         If reponse.Length > 0 Then
-                            ' Any reply containing "ok" counts as one acknowledgement and releases
-                            ' exactly one more line. A reply of three characters or fewer that
+                            ' Each "ok" in the reply counts as one acknowledgement and releases
+                            ' one more line. A reply of three characters or fewer that
                             ' contains "ok" is not echoed.
                             Dim isOk As Boolean = reponse.ToLower().Contains("ok")
                             If Not isOk OrElse reponse.Length > 3 Then rtbConsole.AppendText(reponse & vbCrLf)
@@ -1070,8 +1074,9 @@ Public Class GcodeStreamer
                             ' While isStreaming is false (paused or stopped), an "ok" does not
                             ' advance currentLineIndex.
                             If isStreaming AndAlso isOk Then
-                                currentLineIndex += 1
-                                SendNextLine()
+                                For Each ack As Match In Regex.Matches(reponse.ToLower(), "ok")
+                                    If isStreaming Then currentLineIndex += 1 : SendNextLine()
+                                Next
                             End If
                         End If
 
@@ -1114,13 +1119,15 @@ Public Class GcodeStreamer
             Try
                 ' 1. Envoi du Soft Reset brut (Ctrl+X = Chr(24))
                 Dim hbytes As Byte() = {24}
+                ' Lines still queued for transmission are purged first, so the purge cannot drop
+                ' the reset byte.
+                serialCard.DiscardOutBuffer()
                 ' Ctrl-X goes out as a single raw byte through the byte overload, with no line
                 ' ending.
                 serialCard.Write(hbytes, 0, 1)
 
                 ' 2. Purge des buffers Wifi/USB
                 serialCard.DiscardInBuffer()
-                serialCard.DiscardOutBuffer()
 
                 ' coupure drastique du fil chaud (Double sécurité M5)
                 serialCard.Write("M5" & vbLf)
@@ -1160,6 +1167,8 @@ Public Class GcodeStreamer
                 serialCard.Write("~")
                 isStreaming = True
                 rtbConsole.AppendText(">> RESUME" & vbCrLf)
+                ' After a pause the line at currentLineIndex has been sent already, so the next one goes.
+                If Me.btStop.Text = "Resume" Then currentLineIndex += 1
                 Me.btStop.Text = "Pause/Stop"
 
                 If Not tmrStatus.Enabled Then tmrStatus.Start()
@@ -1180,9 +1189,9 @@ Public Class GcodeStreamer
     Private Sub txtWireLength_TextChanged(sender As Object, e As EventArgs) Handles txtWireLength.TextChanged
 
         Dim val As Double
-        ' Parsed in the current culture after "." becomes ",". Invalid or non-positive values tint
+        ' Parsed culture-invariant after "," becomes ".". Invalid or non-positive values tint
         ' the box and keep the previous length.
-        If Double.TryParse(txtWireLength.Text.Replace(".", ","), val) AndAlso val > 0 Then
+        If Double.TryParse(txtWireLength.Text.Replace(",", "."), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, val) AndAlso val > 0 Then
             wireLength = val
             txtWireLength.BackColor = Color.White
             ' The preview is rebuilt only once a file is loaded.
@@ -1197,7 +1206,7 @@ Public Class GcodeStreamer
 
     Private Sub txtWingLength_TextChanged(sender As Object, e As EventArgs) Handles txtWingLength.TextChanged
         Dim val As Double
-        If Double.TryParse(txtWingLength.Text.Replace(".", ","), val) AndAlso val > 0 Then
+        If Double.TryParse(txtWingLength.Text.Replace(",", "."), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, val) AndAlso val > 0 Then
             wingLength = val
             txtWingLength.BackColor = Color.White
             If gcodeLines.Count > 0 Then
@@ -1211,9 +1220,9 @@ Public Class GcodeStreamer
 
     ' just passing mm text to double 
     Private Function GetSafeDouble(txt As TextBox) As Double
-        ' Parses in the current culture after "." becomes ",", and returns 0 when parsing fails.
+        ' Parses culture-invariant after "," becomes ".", and returns 0 when parsing fails.
         Dim res As Double = 0
-        If Double.TryParse(txt.Text.Replace(".", ","), res) Then
+        If Double.TryParse(txt.Text.Replace(",", "."), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, res) Then
             Return res
         End If
         Return 0

@@ -4,8 +4,9 @@
 Public Class ControllerTests
     Implements IDisposable
 
-    Private Const Job As String = "(WIRE LENGTH: 800)" & vbLf & "G21 G90" & vbLf & "M3 S200" & vbLf &
-        "G1 X1,5 Y1" & vbLf & "G0 X0" & vbLf & "M5"
+    ' Eleven lines to send, one more than Run's first batch.
+    Private ReadOnly Job As String = "(WIRE LENGTH: 800)" & vbLf & "G21 G90" & vbLf & "M3 S200" & vbLf &
+        "G1 X1,5 Y1 F120.5" & vbLf & "G0 X0" & vbLf & String.Concat(Enumerable.Repeat("G1 X2" & vbLf, 6)) & "M5"
 
     Private link As Link
     Private form As GcodeStreamer
@@ -26,13 +27,16 @@ Public Class ControllerTests
     End Sub
 
     ''' <summary>
-    ''' Loads the job, runs it and takes its first line, which Run writes up to ten times.
+    ''' Loads the job, runs it and takes the ten lines that Run writes at once, each once, with the
+    ''' job's feed rate in its cutting moves. M3 S200 copies 200 into the power field, which writes it
+    ''' while the heater is on.
     ''' </summary>
     Private Sub Run()
         OpenFile(form, Job)
         OnUi(AddressOf form.btRun.PerformClick)
-        link.Expect("G21 G90" & vbLf)
-        Assert.All(link.Rest().Split({vbLf}, StringSplitOptions.RemoveEmptyEntries), Sub(line) Assert.Equal("G21 G90", line))
+        link.Expect("G21 G90" & vbLf & "S200" & vbLf & "M3 S200" & vbLf & "G1 X1.5 Y1 F120.5" & vbLf & "G0 X0" & vbLf &
+                    String.Concat(Enumerable.Repeat("G1 X2 F120.5" & vbLf, 6)))
+        Assert.Equal("", link.Rest())
     End Sub
 
     ''' <summary>
@@ -103,19 +107,17 @@ Public Class ControllerTests
     <Fact>
     Public Sub RunStreamsOneLinePerOkWithTheFeedRateAndMarksTheHeaterOn()
         Connect()
-        OnUi(Sub() form.txtFeed.Text = "120,5")
-        Run()
-
-        link.Send("ok" & vbCrLf)
-        ' M3 S200 copies 200 into the power field, which writes it while the heater is on.
-        link.Expect("S200" & vbLf)
-        link.Expect("M3 S200" & vbLf)
+        ' Under a culture with a decimal point, unlike the program's own; the calls to the form's
+        ' thread take the test thread's culture with them.
+        Dim culture = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("en-US")
+        Try
+            Run()
+        Finally
+            Thread.CurrentThread.CurrentCulture = culture
+        End Try
         Assert.Equal("STOP HEATER 200", OnUi(Function() form.btHotWire.Text & " " & form.txtHotWire.Text))
-        link.Send("ok" & vbCrLf)
-        link.Expect("G1 X1.5 Y1 F120.5" & vbLf)
-        Assert.Equal("", link.Rest())
-        link.Send("ok" & vbCrLf)
-        link.Expect("G0 X0" & vbLf)
+
         link.Send("ok" & vbCrLf)
         link.Expect("M5" & vbLf)
         link.Send("ok" & vbCrLf)
@@ -133,8 +135,10 @@ Public Class ControllerTests
         link.Send("ok" & vbCrLf)
         Assert.Equal("", link.Rest())
 
+        ' The resume goes on with the line after the last one sent.
         Click(form.btStop)
         link.Expect("~")
+        link.Expect("M5" & vbLf)
         Assert.Equal("Pause/Stop", OnUi(Function() form.btStop.Text))
     End Sub
 
