@@ -8,7 +8,8 @@ if [ -z "$DISPLAY" ]; then
   Xvfb :98 -screen 0 1280x800x24 & xvfb=$!
   trap 'kill $xvfb 2>/dev/null || true' EXIT
   export DISPLAY=:98
-  sleep 1
+  # Waits for the display to take connections, up to 10 s.
+  for i in $(seq 50); do [ -e /tmp/.X11-unix/X98 ] && break; sleep 0.2; done
 fi
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 LANG=fr_FR.UTF-8 mono "$runner" tests/bin/Debug/net48/HotWireGcodeStreamer.Tests.dll -parallel none | tee /tmp/hotwire-tests.log || status=$?
