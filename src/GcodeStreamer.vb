@@ -1188,10 +1188,10 @@ Public Class GcodeStreamer
 
     Private Sub txtWireLength_TextChanged(sender As Object, e As EventArgs) Handles txtWireLength.TextChanged
 
-        Dim val As Double
-        ' Parsed culture-invariant after "," becomes ".". Invalid or non-positive values tint
+        ' Read by ParseInput, so "," or "." marks the decimals. Invalid or non-positive values tint
         ' the box and keep the previous length.
-        If Double.TryParse(txtWireLength.Text.Replace(",", "."), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, val) AndAlso val > 0 Then
+        Dim val As Double = ParseInput(txtWireLength.Text)
+        If val > 0 Then
             wireLength = val
             txtWireLength.BackColor = Color.White
             ' The preview is rebuilt only once a file is loaded.
@@ -1205,8 +1205,8 @@ Public Class GcodeStreamer
     End Sub
 
     Private Sub txtWingLength_TextChanged(sender As Object, e As EventArgs) Handles txtWingLength.TextChanged
-        Dim val As Double
-        If Double.TryParse(txtWingLength.Text.Replace(",", "."), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, val) AndAlso val > 0 Then
+        Dim val As Double = ParseInput(txtWingLength.Text)
+        If val > 0 Then
             wingLength = val
             txtWingLength.BackColor = Color.White
             If gcodeLines.Count > 0 Then
@@ -1220,12 +1220,8 @@ Public Class GcodeStreamer
 
     ' just passing mm text to double 
     Private Function GetSafeDouble(txt As TextBox) As Double
-        ' Parses culture-invariant after "," becomes ".", and returns 0 when parsing fails.
-        Dim res As Double = 0
-        If Double.TryParse(txt.Text.Replace(",", "."), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, res) Then
-            Return res
-        End If
-        Return 0
+        ' Read by ParseInput, so "," or "." marks the decimals, and 0 when parsing fails.
+        Return ParseInput(txt.Text)
     End Function
 
     Private Sub txtVerticalAngle_TextChanged(sender As Object, e As EventArgs) Handles txtVerticalAngle.TextChanged
