@@ -106,19 +106,14 @@ Public Class GcodeStreamer
     ''' STOCK SIZE header both sizes are 0 and the box collapses.
     ''' </summary>
     Private Sub DrawBlock(g As Graphics, p As Pen, zF As Double, zB As Double)
-        Dim ooY As Double = 0
-        Dim oDY As Double = stockH
-        Dim xGG As Integer = 0
-        Dim xDD As Double = stockW
-
-        Dim p1 As PointF = Project3D(xGG, ooY, zF)
-        Dim p2 As PointF = Project3D(xDD, ooY, zF)
-        Dim p3 As PointF = Project3D(xDD, oDY, zF)
-        Dim p4 As PointF = Project3D(xGG, oDY, zF)
-        Dim p5 As PointF = Project3D(xGG, ooY, zB)
-        Dim p6 As PointF = Project3D(xDD, ooY, zB)
-        Dim p7 As PointF = Project3D(xDD, oDY, zB)
-        Dim p8 As PointF = Project3D(xGG, oDY, zB)
+        Dim p1 As PointF = Project3D(0, 0, zF)
+        Dim p2 As PointF = Project3D(stockW, 0, zF)
+        Dim p3 As PointF = Project3D(stockW, stockH, zF)
+        Dim p4 As PointF = Project3D(0, stockH, zF)
+        Dim p5 As PointF = Project3D(0, 0, zB)
+        Dim p6 As PointF = Project3D(stockW, 0, zB)
+        Dim p7 As PointF = Project3D(stockW, stockH, zB)
+        Dim p8 As PointF = Project3D(0, stockH, zB)
 
         g.DrawPolygon(p, {p1, p2, p3, p4})
         g.DrawPolygon(p, {p5, p6, p7, p8})
@@ -199,7 +194,7 @@ Public Class GcodeStreamer
             Next
             Return Double.Parse(numStr.Replace(",", "."), System.Globalization.CultureInfo.InvariantCulture)
         Catch
-            Return CDbl(0)
+            Return 0
         End Try
     End Function
 #End Region
@@ -435,7 +430,7 @@ Public Class GcodeStreamer
                 If len > maxLen Then steps = CInt(Math.Ceiling(len / maxLen))
 
                 For s As Integer = 1 To steps
-                    Dim ratio As Double = CDbl(s) / CDbl(steps)
+                    Dim ratio As Double = s / steps
 
                     Dim s_step As New GCodeStep()
                     s_step.RealX = lX + (cX - lX) * ratio
@@ -899,11 +894,9 @@ Public Class GcodeStreamer
 
     Private Sub btHotWire_Click(sender As Object, e As EventArgs) Handles btHotWire.Click
         If serialCard.IsOpen Then
-            Dim val As Integer = currentSValue
-
             If Not isHeaterOn Then
-                serialCard.Write("M3 S" & val & vbLf)
-                rtbConsole.AppendText("heater on M3 S" & val & vbLf)
+                serialCard.Write("M3 S" & currentSValue & vbLf)
+                rtbConsole.AppendText("heater on M3 S" & currentSValue & vbLf)
                 Me.btHotWire.Text = "STOP HEATER"
                 Me.btHotWire.BackColor = Color.Red
                 isHeaterOn = True
