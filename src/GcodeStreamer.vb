@@ -381,7 +381,7 @@ Public Class GcodeStreamer
     ''' about 262.1 and 183.5 units.
     ''' </summary>
     Private Function Project3D(x As Double, y As Double, z As Double) As PointF
-        Dim angle As Double = 0.61086523819801535 ' 35°
+        Dim angle As Double = 35 * Math.PI / 180.0
         Dim projX As Double = x + (z * Math.Cos(angle) * 0.4)
         Dim projY As Double = -y + (z * Math.Sin(angle) * 0.4)
         Return New PointF(CSng(projX), CSng(projY))
