@@ -677,7 +677,7 @@ Public Class GcodeStreamer
                 axisData = String.Format(culture, "{0}{1:F3}", axis, distance)
             End If
 
-            ' AJOUT DE "G91" : Force le mode relatif
+            ' "G91" : Force le mode relatif
             Dim command As String = String.Format(culture, "$J=G91 G21 {0} F{1}", axisData, speed)
 
             If serialCard.IsOpen Then
@@ -1096,8 +1096,6 @@ Public Class GcodeStreamer
             ExecutePauseOrClear()
         End If
     End Sub
-
-    ' --- LOGIQUE EXTRAITE ---
 
     Private Sub ExecuteEmergencyStop()
         ' ACTION : OFF + RESET (Ctrl+X)
