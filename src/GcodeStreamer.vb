@@ -62,10 +62,10 @@ Public Class GcodeStreamer
     Dim machineY As Double = 0.0
     Dim machineA As Double = 0.0
     Dim machineZ As Double = 0.0
-    Dim currentMachineX As Double = 0
-    Dim currentMachineY As Double = 0
-    Dim currentMachineA As Double = 0
-    Dim currentMachineZ As Double = 0
+    Dim currentWorkX As Double = 0
+    Dim currentWorkY As Double = 0
+    Dim currentWorkA As Double = 0
+    Dim currentWorkZ As Double = 0
 
     Dim jogStep As Double = 10.0
     Dim feedRate As Double = 100.0
@@ -272,7 +272,7 @@ Public Class GcodeStreamer
             Dim parts = cleanData.Split("|"c)
 
             Dim rawX As Double, rawY As Double, rawZ As Double, rawA As Double
-            Dim foundMPos As Boolean = False
+            Dim foundPos As Boolean = False
             Dim posIsMPos As Boolean = False
 
             For Each part In parts
@@ -283,7 +283,7 @@ Public Class GcodeStreamer
                     rawY = Double.Parse(coords(1), System.Globalization.CultureInfo.InvariantCulture)
                     rawZ = Double.Parse(coords(2), System.Globalization.CultureInfo.InvariantCulture)
                     rawA = Double.Parse(coords(3), System.Globalization.CultureInfo.InvariantCulture)
-                    foundMPos = True
+                    foundPos = True
                 ElseIf part.StartsWith("WCO:") Then
                     Dim wco = part.Substring(4).Split(","c)
                     ' La CNC nous donne l'offset ! (Ex: WCO:Z:34.186...)
@@ -296,7 +296,7 @@ Public Class GcodeStreamer
 
             ' The subtraction runs after the loop, so a WCO field that follows MPos in the same
             ' report is already applied.
-            If foundMPos Then
+            If foundPos Then
                 Dim finalX As Double, finalY As Double, finalZ As Double, finalA As Double
                 ' Si la CNC nous a envoyé la position Machine (déjà convertie par Grbl_Esp32)
                 If posIsMPos Then
@@ -314,10 +314,10 @@ Public Class GcodeStreamer
                     finalA = rawA
                 End If
 
-                currentMachineX = finalX
-                currentMachineY = finalY
-                currentMachineA = finalA
-                currentMachineZ = finalZ
+                currentWorkX = finalX
+                currentWorkY = finalY
+                currentWorkA = finalA
+                currentWorkZ = finalZ
 
                 ' GUI
                 Me.Invoke(
@@ -578,8 +578,8 @@ Public Class GcodeStreamer
                                 Next
 
                                 ' 4. Dessin de la toile blanche sur le segment actif
-                                Dim pLeftAct As PointF = Project3D(currentMachineX, currentMachineY, 0)
-                                Dim pRightAct As PointF = Project3D(currentMachineA, currentMachineZ, wireLength)
+                                Dim pLeftAct As PointF = Project3D(currentWorkX, currentWorkY, 0)
+                                Dim pRightAct As PointF = Project3D(currentWorkA, currentWorkZ, wireLength)
                                 ' The white wire comes from the last reported position rather than
                                 ' calculatedPath, so it also shows between path points.
                                 g.DrawLine(penText, pLeftAct, pRightAct)
@@ -626,10 +626,10 @@ Public Class GcodeStreamer
             rtbConsole.AppendText("G10 L20 P1 X0 Y0 Z0 A0" & vbLf)
 
             ' 4. Reset des variables de mémoire
-            currentMachineX = 0
-            currentMachineY = 0
-            currentMachineA = 0
-            currentMachineZ = 0
+            currentWorkX = 0
+            currentWorkY = 0
+            currentWorkA = 0
+            currentWorkZ = 0
             ' Zeroing executedIndex puts the tracking search window back at the start of
             ' calculatedPath.
             executedIndex = 0
@@ -666,8 +666,8 @@ Public Class GcodeStreamer
                 Dim rad As Double = verticalAngle * (Math.PI / 180.0)
                 ' At verticalAngle 10°, a 10 mm jog gives Y10.000 Z10.000 X1.763 A1.763.
                 ' txtVerticalAngle_TextChanged keeps the angle within ±45°, where tan reaches 1.
-                Dim dZ As Double = distance * Math.Tan(rad)
-                axisData = String.Format(culture, "Y{0:F3} Z{0:F3} X{1:F3} A{1:F3}", distance, dZ)
+                Dim dXA As Double = distance * Math.Tan(rad)
+                axisData = String.Format(culture, "Y{0:F3} Z{0:F3} X{1:F3} A{1:F3}", distance, dXA)
 
             ElseIf axis = "XA" Then
                 ' Le mouvement XA est simulé par X = distance et A = distance
